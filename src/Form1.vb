@@ -71,14 +71,14 @@ Public Class Form1
         bCancel = True
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Dim Jmps() As String
 
         ' Element 0 is the program path, so Jmps(1) is the mode and Jmps(2) is the URL. With fewer
         ' arguments, the clipboard is used and the mode is "これから".
         Jmps = Environment.GetCommandLineArgs()
 
-        ' All work runs inside Load on the UI thread, so the form is shown first. The DoEvents
+        ' All work runs inside Shown on the UI thread, once the form is on screen. The DoEvents
         ' calls throughout are what let the cancel button set bCancel.
         Me.Show()
         System.Windows.Forms.Application.DoEvents()
@@ -89,7 +89,7 @@ Public Class Form1
             'パラメータがついてない場合クリップボードのURL
             Dim ONoji As IDataObject = Clipboard.GetDataObject()
             Dim JUrl As String = ""
-            If ONoji.GetDataPresent(DataFormats.Text) Then
+            If ONoji IsNot Nothing AndAlso ONoji.GetDataPresent(DataFormats.Text) Then
                 JUrl = CType(ONoji.GetData(DataFormats.Text), String)
             End If
 
