@@ -32,9 +32,10 @@ Public Class Jobs
             Try
                 clip.StandardInput.Write(url)
                 clip.StandardInput.Close()
-                Do Until Tool("xclip", "-o -selection clipboard") = url
-                    Threading.Thread.Sleep(100)
-                Loop
+                For tries As Integer = 1 To 50
+                    If Tool("xclip", "-o -selection clipboard") = url Then Exit For
+                    Thread.Sleep(100)
+                Next
                 Dim running As Process = Start()
                 Press("OK", "Return")
                 Press("Browse For Folder", "Return")

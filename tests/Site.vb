@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports System.Threading
-
 ''' <summary>A small web site on 127.0.0.1: pages and files held in memory, "secret/" behind Basic
 ''' credentials me:pw, and slow.bin sent in small pieces.</summary>
 Public Class Site
