@@ -488,6 +488,8 @@ Public Class Form1
             If ExtURL(bUrl) Then
                 If bUrl.StartsWith("http://") Then
                     mUrl.Add(bUrl)
+                ElseIf bUrl.StartsWith("/") Then
+                    mUrl.Add(New Uri(dUrl).GetLeftPart(UriPartial.Authority) & bUrl)
                 ElseIf bUrl.IndexOf(":") < 0 Then
                     mUrl.Add(hFol & bUrl)
                 End If
@@ -531,6 +533,8 @@ Public Class Form1
                     If LnkURL(bUrl) And bUrl <> PlusURL(bUrl) Then
                         If bUrl.StartsWith("http://") Then
                             mUrl.Add(bUrl)
+                        ElseIf bUrl.StartsWith("/") Then
+                            mUrl.Add(New Uri(dUrl).GetLeftPart(UriPartial.Authority) & bUrl)
                         Else
                             mUrl.Add(hFol & bUrl)
                         End If

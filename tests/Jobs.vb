@@ -77,13 +77,13 @@ Public Class Jobs
     Public Sub Kokodake_TakesTheMatchingLinksOfOnePageOnce()
         Using site As New Site
             site.Page("one/page.htm", "<a href=""a.jpg"">a</a> <A href=""b.JPG"">b</A> <a HREF=""c.png"">c</a> <A HREF=""a.jpg"">a</A>" &
-                      " <a href=""" & site.Root & "abs/d.jpg"">d</a> <a href=""e.gif"">e</a> <a href=""next.htm"">n</a>")
-            For Each name In {"one/a.jpg", "one/b.JPG", "one/c.png", "abs/d.jpg", "one/e.gif"}
+                      " <a href=""" & site.Root & "abs/d.jpg"">d</a> <a href=""/abs/f.jpg"">f</a> <a href=""e.gif"">e</a> <a href=""next.htm"">n</a>")
+            For Each name In {"one/a.jpg", "one/b.JPG", "one/c.png", "abs/d.jpg", "abs/f.jpg", "one/e.gif"}
                 site.File(name)
             Next
             Dim folder As String = NewFolder()
             Assert.Equal(0, Galler(folder, "jpg png", "ここだけ", site.Root & "one/page.htm"))
-            Assert.Equal({"a.jpg", "b.JPG", "c.png", "d.jpg"}, Saved(folder))
+            Assert.Equal({"a.jpg", "b.JPG", "c.png", "d.jpg", "f.jpg"}, Saved(folder))
             Assert.Equal(site.Files("one/a.jpg"), File.ReadAllBytes(Path.Combine(folder, "a.jpg")))
             Assert.Equal(1, site.Hits("one/a.jpg"))
         End Using
@@ -104,16 +104,16 @@ Public Class Jobs
     <Fact>
     Public Sub KokonoLinkkara_SavesEachLinkedSeriesInItsSubfolder()
         Using site As New Site
-            site.Page("index.htm", "<a href=""a/img1.htm"">a</a> <a href=""b/img1.htm"">b</a> <a href=""about.htm"">?</a>")
+            site.Page("i/index.htm", "<a href=""/a/img1.htm"">a</a> <a href=""b/img1.htm"">b</a> <a href=""about.htm"">?</a>")
             site.Page("a/img1.htm", "<a href=""x1.jpg"">1</a>")
             site.Page("a/img2.htm", "<a href=""x2.jpg"">2</a>")
-            site.Page("b/img1.htm", "<a href=""y1.jpg"">1</a>")
-            site.Page("about.htm", "<a href=""z.jpg"">z</a>")
-            For Each name In {"a/x1.jpg", "a/x2.jpg", "b/y1.jpg", "z.jpg"}
+            site.Page("i/b/img1.htm", "<a href=""y1.jpg"">1</a>")
+            site.Page("i/about.htm", "<a href=""z.jpg"">z</a>")
+            For Each name In {"a/x1.jpg", "a/x2.jpg", "i/b/y1.jpg", "i/z.jpg"}
                 site.File(name)
             Next
             Dim folder As String = NewFolder()
-            Assert.Equal(0, Galler(folder, Nothing, "ここのリンクから", site.Root & "index.htm"))
+            Assert.Equal(0, Galler(folder, Nothing, "ここのリンクから", site.Root & "i/index.htm"))
             Assert.Equal({"a/x1.jpg", "a/x2.jpg", "b/y1.jpg"}, Saved(folder))
         End Using
     End Sub
