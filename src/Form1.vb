@@ -795,7 +795,7 @@ Public Class Form1
         Dim Last4 As String
         Dim keta As Integer
         Dim i As Integer
-        Dim lBang As Integer
+        Dim lBang As Decimal
 
         For i = fName.Length - 1 To 0 Step -1
             ' 半角数字の「0」～「9」かチェック 
@@ -826,8 +826,8 @@ Public Class Form1
         Bangou = fName.Substring(Last3.Length, fName.Length - Last3.Length - Last1.Length)
 
         keta = Bangou.Length
-        ' Leading zeros are lost in the Integer parse and put back by the padding loop below.
-        lBang = CType(Bangou, Integer) + 1
+        ' Leading zeros are lost in the Decimal parse and put back by the padding loop below.
+        lBang = CType(Bangou, Decimal) + 1
         Bangou = CType(lBang, String)
         Do While Bangou.Length < keta
             Bangou = "0" + Bangou

@@ -15,6 +15,7 @@ Public Class Rules
     <InlineData("http://h/s/img0099.jpg", "http://h/s/img0100.jpg")>
     <InlineData("http://h/s/img999.jpg", "http://h/s/img1000.jpg")>
     <InlineData("http://h/s/0012.jpg", "http://h/s/0013.jpg")>
+    <InlineData("http://h/s/20261216035833.jpg", "http://h/s/20261216035834.jpg")>
     <InlineData("http://h/s1/img.jpg", "http://h/s1/img.jpg")>
     <InlineData("http://h/s/img12", "http://h/s/img12")>
     Public Sub PlusURL_AdvancesTheLastNumberKeepingItsWidth(ByVal url As String, ByVal expected As String)
