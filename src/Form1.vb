@@ -21,6 +21,8 @@ Public Class Form1
     Private dID As String
     'PASS
     Private dPASS As String
+    'ID・PASS を送るURLの先頭
+    Private dPre As String = ""
 
     '中止ボタン
     Private bCancel As Boolean = False
@@ -437,7 +439,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Each Credential subkey name is a URL prefix. Each matching key overwrites the previous one,
-    ''' so the last match in enumeration order wins.
+    ''' so the last match in enumeration order wins. ID and PASS go only to URLs under that prefix.
     ''' </summary>
     Private Sub GetIDPASS(ByVal dUrl As String)
         Dim dKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Galler\Credential")
@@ -454,6 +456,7 @@ Public Class Form1
                     Dim uKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Galler\Credential\" & Foos(i))
                     dID = CType(uKey.GetValue("ID", ""), String)
                     dPASS = CType(uKey.GetValue("PASS", ""), String)
+                    dPre = Foos(i)
                 End If
             Next
         End If
@@ -601,7 +604,7 @@ Public Class Form1
         TextBox1.Clear()
 
         Dim req As HttpWebRequest = WebRequest.Create(dUrl)
-        req.Credentials = New System.Net.NetworkCredential(dID, dPASS)
+        If dUrl.StartsWith(dPre) Then req.Credentials = New System.Net.NetworkCredential(dID, dPASS)
         req.Timeout = 10000
 
         'サーバーからの応答を受信するためのHttpWebResponseを取得
@@ -647,7 +650,7 @@ Public Class Form1
 
         'オブジェクト生成
         Dim wreq As HttpWebRequest = WebRequest.Create(dUrl)
-        wreq.Credentials = New System.Net.NetworkCredential(dID, dPASS)
+        If dUrl.StartsWith(dPre) Then wreq.Credentials = New System.Net.NetworkCredential(dID, dPASS)
         wreq.Timeout = 10000
 
         'レスポンス取得

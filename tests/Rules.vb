@@ -7,8 +7,12 @@ Public Class Rules
         Return GetType(Form1).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, args)
     End Function
 
+    Private Shared Sub Field(ByVal name As String, ByVal value As Object)
+        GetType(Form1).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Form, value)
+    End Sub
+
     Private Shared Sub Extentions(ByVal list As String)
-        GetType(Form1).GetField("dExt", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Form, Split(list))
+        Field("dExt", Split(list))
     End Sub
 
     <Theory>
@@ -51,6 +55,24 @@ Public Class Rules
     Public Sub InFolder_RejectsASiblingThatSharesThePrefix()
         Assert.True(Rule("InFolder", "/tmp/dl", "/tmp/dl/x.jpg"))
         Assert.False(Rule("InFolder", "/tmp/dl", "/tmp/dl2/x.jpg"))
+    End Sub
+
+    ' Mono's registry keeps "/" out of a key name, so the prefix that GetIDPASS takes from
+    ' Credential\<site's root> on Windows is set here directly.
+    <Fact>
+    Public Sub Credential_IsSentOnlyUnderItsPrefix()
+        Using site As New Site, other As New Site
+            site.File("secret/s.jpg")
+            other.Page("secret/page.htm", "")
+            other.File("secret/o.jpg")
+            Field("dID", "me")
+            Field("dPASS", "pw")
+            Field("dPre", site.Root)
+            Dim folder As String = NewFolder()
+            Assert.Equal(1000L, Rule("BinaryDownLoad", site.Root & "secret/s.jpg", Path.Combine(folder, "s.jpg")))
+            Assert.Equal(0L, Rule("BinaryDownLoad", other.Root & "secret/o.jpg", Path.Combine(folder, "o.jpg")))
+            Assert.False(Rule("TextURL", other.Root & "secret/page.htm"))
+        End Using
     End Sub
 
     <Theory>
