@@ -632,9 +632,9 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Returns the Content-Length byte count on success and 0 when the request fails. The
-    ''' numbered-file loop in Form1_Load stops at the first 0. The whole file is held in memory and
-    ''' written only after the read loop.
+    ''' Returns the byte count on success and 0 when the request, the file, the read or the write
+    ''' fails, leaving no file behind. The numbered-file loop in Form1_Load stops at the first 0.
+    ''' The whole file is held in memory and written only after the read loop.
     ''' </summary>
     Private Function BinaryDownLoad(ByVal dUrl As String, ByVal hPath As String) As Long
         Label2.Text = Path.GetFileName(hPath) & " の情報を取得中・・・"
@@ -644,8 +644,8 @@ Public Class Form1
         ProgressBar2.Value = 0
         ProgressBar2.Maximum = 100
 
-        ' From here on, a failing statement is skipped and the next one runs. Only the outcome of
-        ' GetResponse is checked through Err.
+        ' From here on, a failing statement is skipped and the next one runs. The outcomes of
+        ' GetResponse, of each read and of creating and writing the file are checked through Err.
         On Error Resume Next
 
         'オブジェクト生成
@@ -677,7 +677,7 @@ Public Class Form1
         Dim fs As New FileStream(hPath, FileMode.Create)
 
         'バイト列確保
-        Dim wbyte(LengthByte - 1) As Byte
+        Dim wbyte(Math.Max(LengthByte, 0) - 1) As Byte
 
         Label2.Text = Path.GetFileName(hPath) & " をダウンロード中・・・"
         Application.DoEvents()
@@ -685,9 +685,13 @@ Public Class Form1
         StartTime = Environment.TickCount
 
         Do
-            ' Each read continues filling the buffer where the last one stopped. The loop ends
-            ' only once exactly Content-Length bytes have been read.
+            ' Each read continues filling the buffer where the last one stopped; with no
+            ' Content-Length (-1) the buffer grows as it fills. The loop ends once Content-Length
+            ' bytes have been read, or when the stream ends or fails.
+            If LengthByte < 0 And Writebyte = wbyte.Length Then ReDim Preserve wbyte(Writebyte + 65535)
+            Err.Clear()
             rRead = st.Read(wbyte, Writebyte, wbyte.Length - Writebyte)
+            If Err.Number <> 0 Or rRead = 0 Then Exit Do
             Writebyte = Writebyte + rRead
             ' This is the percentage read, matching the Maximum of 100 set above.
             ProgressBar2.Value = Int(Writebyte / LengthByte * 100)
@@ -703,19 +707,31 @@ Public Class Form1
                 Kill(hPath)
                 End
             End If
-        Loop Until Writebyte = wbyte.Length
+        Loop Until Writebyte = LengthByte
+
+        ' Without Content-Length, the file is whole when the stream ends without an error.
+        If LengthByte < 0 And Err.Number = 0 Then LengthByte = Writebyte
+        Err.Clear()
 
         Label2.Text = Path.GetFileName(hPath) & " を書き込み中・・・"
         Application.DoEvents()
 
         'バイト列書き込み
         Dim wri As New BinaryWriter(fs)
-        wri.Write(wbyte)
+        wri.Write(wbyte, 0, Writebyte)
 
         'オブジェクト解放(本当はEndHandling)
         fs.Close()
         st.Close()
         Response.Close()
+
+        ' A read that failed or ended short, or a file that could not be written, leaves no file.
+        If Err.Number <> 0 Or Writebyte <> LengthByte Then
+            Kill(hPath)
+            Label2.Text = Path.GetFileName(hPath) & " のダウンロード失敗"
+            BinaryDownLoad = 0
+            Exit Function
+        End If
 
         BinaryDownLoad = LengthByte
 

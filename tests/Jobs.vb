@@ -10,6 +10,13 @@ Public Class Jobs
         Next
     End Sub
 
+    ''' <summary>n/pic01.jpg, n/pic02.jpg and n/pic03.jpg, with no n/pic04.jpg.</summary>
+    Private Shared Sub Numbered(ByVal site As Site)
+        For Each name In {"n/pic01.jpg", "n/pic02.jpg", "n/pic03.jpg"}
+            site.File(name)
+        Next
+    End Sub
+
     ''' <summary>Runs Galler with PrePath set to the folder, confirms the folder dialog and gives the exit code.</summary>
     Private Shared Function Galler(ByVal folder As String, ByVal extention As String, ByVal ParamArray args() As String) As Integer
         Settings(folder, extention)
@@ -60,9 +67,8 @@ Public Class Jobs
     <Fact>
     Public Sub Korekara_NumberedFiles_SkipsSavedOnesUntilOneFails()
         Using site As New Site
-            For Each name In {"n/pic01.jpg", "n/pic02.jpg", "n/pic03.jpg"}
-                site.File(name)
-            Next
+            Numbered(site)
+            site.Chunked.Add("n/pic03.jpg")
             Dim folder As String = NewFolder()
             File.WriteAllText(Path.Combine(folder, "pic02.jpg"), "old")
             Assert.Equal(0, Galler(folder, Nothing, "これから", site.Root & "n/pic01.jpg"))
@@ -70,6 +76,21 @@ Public Class Jobs
             Assert.Equal("old", File.ReadAllText(Path.Combine(folder, "pic02.jpg")))
             Assert.Equal(site.Files("n/pic03.jpg"), File.ReadAllBytes(Path.Combine(folder, "pic03.jpg")))
             Assert.Equal(1, site.Hits("n/pic04.jpg"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Korekara_NumberedFiles_StopsAtOneCutShortOrUnwritableLeavingNoPart()
+        Using site As New Site
+            Numbered(site)
+            site.Cut.Add("n/pic02.jpg")
+            Dim folder As String = NewFolder()
+            Assert.Equal(0, Galler(folder, Nothing, "これから", site.Root & "n/pic01.jpg"))
+            Assert.Equal({"pic01.jpg"}, Saved(folder))
+            site.Cut.Clear()
+            Directory.CreateDirectory(Path.Combine(folder, "pic02.jpg"))
+            Assert.Equal(0, Galler(folder, Nothing, "これから", site.Root & "n/pic01.jpg"))
+            Assert.False(site.Hits.ContainsKey("n/pic03.jpg"))
         End Using
     End Sub
 

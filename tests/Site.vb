@@ -1,5 +1,6 @@
 ''' <summary>A small web site on 127.0.0.1: pages and files held in memory, "secret/" behind Basic
-''' credentials me:pw, and slow.bin sent in small pieces.</summary>
+''' credentials me:pw, slow.bin sent in small pieces, the names in Chunked sent without a length and
+''' those in Cut broken off halfway.</summary>
 Public Class Site
     Implements IDisposable
 
@@ -7,6 +8,8 @@ Public Class Site
     Public ReadOnly Root As String
     Public ReadOnly Files As New Dictionary(Of String, Byte())
     Public ReadOnly Hits As New Dictionary(Of String, Integer)
+    Public ReadOnly Chunked As New HashSet(Of String)
+    Public ReadOnly Cut As New HashSet(Of String)
 
     Public Sub New()
         Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
@@ -55,10 +58,15 @@ Public Class Site
                 response.StatusCode = 404
             Else
                 Dim body As Byte() = Files(name)
-                response.ContentLength64 = body.Length
-                Dim piece As Integer = If(name = "slow.bin", 2000, body.Length)
+                response.SendChunked = Chunked.Contains(name)
+                If Not response.SendChunked Then response.ContentLength64 = body.Length
+                Dim piece As Integer = If(name = "slow.bin", 2000, If(Cut.Contains(name), body.Length \ 2, body.Length))
                 For offset As Integer = 0 To body.Length - 1 Step piece
                     response.OutputStream.Write(body, offset, Math.Min(piece, body.Length - offset))
+                    If Cut.Contains(name) Then
+                        response.Abort()
+                        Return
+                    End If
                     If name = "slow.bin" Then Thread.Sleep(100)
                 Next
             End If
