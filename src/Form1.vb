@@ -686,9 +686,9 @@ Public Class Form1
 
         Do
             ' Each read continues filling the buffer where the last one stopped; with no
-            ' Content-Length (-1) the buffer grows as it fills. The loop ends once Content-Length
+            ' Content-Length (-1) the buffer doubles as it fills. The loop ends once Content-Length
             ' bytes have been read, or when the stream ends or fails.
-            If LengthByte < 0 And Writebyte = wbyte.Length Then ReDim Preserve wbyte(Writebyte + 65535)
+            If LengthByte < 0 And Writebyte = wbyte.Length Then ReDim Preserve wbyte(Writebyte * 2 + 65535)
             Err.Clear()
             rRead = st.Read(wbyte, Writebyte, wbyte.Length - Writebyte)
             If Err.Number <> 0 Or rRead = 0 Then Exit Do
