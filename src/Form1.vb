@@ -73,7 +73,7 @@ Public Class Form1
         bCancel = True
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
+    Private Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Dim Jmps() As String
 
         ' Element 0 is the program path, so Jmps(1) is the mode and Jmps(2) is the URL. With fewer
@@ -633,7 +633,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Returns the byte count on success and 0 when the request, the file, the read or the write
-    ''' fails, leaving no file behind. The numbered-file loop in Form1_Load stops at the first 0.
+    ''' fails, leaving no file behind. The numbered-file loop in Form1_Shown stops at the first 0.
     ''' The whole file is held in memory and written only after the read loop.
     ''' </summary>
     Private Function BinaryDownLoad(ByVal dUrl As String, ByVal hPath As String) As Long
