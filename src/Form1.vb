@@ -74,11 +74,11 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
-        Dim Jmps() As String
+        Dim CmdArgs() As String
 
-        ' Element 0 is the program path, so Jmps(1) is the mode and Jmps(2) is the URL. With fewer
-        ' arguments, the clipboard is used and the mode is "これから".
-        Jmps = Environment.GetCommandLineArgs()
+        ' Element 0 is the program path, so CmdArgs(1) is the mode and CmdArgs(2) is the URL. With
+        ' fewer arguments, the clipboard is used and the mode is "これから".
+        CmdArgs = Environment.GetCommandLineArgs()
 
         ' All work runs inside Shown on the UI thread, once the form is on screen. The DoEvents
         ' calls throughout are what let the cancel button set bCancel.
@@ -87,12 +87,12 @@ Public Class Form1
 
         Dim KUrl As String
         Dim Mode As String
-        If Jmps.Length < 3 Then
+        If CmdArgs.Length < 3 Then
             'パラメータがついてない場合クリップボードのURL
-            Dim ONoji As IDataObject = Clipboard.GetDataObject()
+            Dim ClipData As IDataObject = Clipboard.GetDataObject()
             Dim JUrl As String = ""
-            If ONoji IsNot Nothing AndAlso ONoji.GetDataPresent(DataFormats.Text) Then
-                JUrl = CType(ONoji.GetData(DataFormats.Text), String)
+            If ClipData IsNot Nothing AndAlso ClipData.GetDataPresent(DataFormats.Text) Then
+                JUrl = CType(ClipData.GetData(DataFormats.Text), String)
             End If
 
             If JUrl.StartsWith("ttp://") Then
@@ -116,8 +116,8 @@ Public Class Form1
             Mode = "これから"
 
         Else
-            KUrl = Jmps(2)
-            Mode = Jmps(1)
+            KUrl = CmdArgs(2)
+            Mode = CmdArgs(1)
         End If
 
         GetIDPASS(KUrl)
