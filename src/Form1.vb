@@ -130,9 +130,9 @@ Public Class Form1
         Dim MHpath As Collection
         Dim EUrl As Collection
         Dim LUrl As Collection
-        Dim Mtgt As String
-        Dim Cget As String
-        Dim CURl As String
+        Dim QueuedUrls As String
+        Dim QueuedPaths As String
+        Dim CUrl As String
         Dim i As Integer
         Dim ZUrl As String
         Dim p As Integer
@@ -142,8 +142,8 @@ Public Class Form1
         MUrl = New Collection
         MHpath = New Collection
 
-        Mtgt = ""
-        Cget = ""
+        QueuedUrls = ""
+        QueuedPaths = ""
 
         HPath = PrePath()
         If HPath = "" Then End
@@ -162,13 +162,13 @@ Public Class Form1
 
                     ' A link is queued only if its target lies under the chosen folder, neither
                     ' its URL nor its save path was queued before, and the file does not already
-                    ' exist. Mtgt and Cget are joined strings, so the check is a substring search
-                    ' rather than an exact match.
-                    If InFolder(HPath, CUrl) AndAlso Mtgt.IndexOf(EUrl(i)) < 0 And Cget.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
+                    ' exist. QueuedUrls and QueuedPaths are joined strings, so the check is a
+                    ' substring search rather than an exact match.
+                    If InFolder(HPath, CUrl) AndAlso QueuedUrls.IndexOf(EUrl(i)) < 0 And QueuedPaths.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
                         MUrl.Add(EUrl(i))
                         MHpath.Add(CUrl)
-                        Mtgt = Mtgt & EUrl(i)
-                        Cget = Cget & CUrl
+                        QueuedUrls = QueuedUrls & EUrl(i)
+                        QueuedPaths = QueuedPaths & CUrl
                     End If
                 Next
             End If
@@ -195,11 +195,11 @@ Public Class Form1
                         Application.DoEvents()
                         CUrl = HPath & "\" & Path.GetFileName(CType(EUrl(i), String))
 
-                        If InFolder(HPath, CUrl) AndAlso Mtgt.IndexOf(EUrl(i)) < 0 And Cget.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
+                        If InFolder(HPath, CUrl) AndAlso QueuedUrls.IndexOf(EUrl(i)) < 0 And QueuedPaths.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
                             MUrl.Add(EUrl(i))
                             MHpath.Add(CUrl)
-                            Mtgt = Mtgt & EUrl(i)
-                            Cget = Cget & CUrl
+                            QueuedUrls = QueuedUrls & EUrl(i)
+                            QueuedPaths = QueuedPaths & CUrl
                         End If
                     Next
                 Else
@@ -245,14 +245,14 @@ Public Class Form1
 
                                 Application.DoEvents()
 
-                                CURl = HPath & "\" & Path.GetFileName(Path.GetDirectoryName(CType(EUrl(i), String))) _
+                                CUrl = HPath & "\" & Path.GetFileName(Path.GetDirectoryName(CType(EUrl(i), String))) _
                                              & "\" & Path.GetFileName(CType(EUrl(i), String))
 
-                                If InFolder(HPath, CURl) AndAlso Mtgt.IndexOf(EUrl(i)) < 0 And Cget.IndexOf(CURl) < 0 And Not File.Exists(CURl) Then
+                                If InFolder(HPath, CUrl) AndAlso QueuedUrls.IndexOf(EUrl(i)) < 0 And QueuedPaths.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
                                     MUrl.Add(EUrl(i))
-                                    MHpath.Add(CURl)
-                                    Mtgt = Mtgt & EUrl(i)
-                                    Cget = Cget & CURl
+                                    MHpath.Add(CUrl)
+                                    QueuedUrls = QueuedUrls & EUrl(i)
+                                    QueuedPaths = QueuedPaths & CUrl
                                 End If
 
                             Next
@@ -300,11 +300,11 @@ Public Class Form1
 
                             CUrl = HPath & "\" & Path.GetFileName(CType(EUrl(i), String))
 
-                            If InFolder(HPath, CUrl) AndAlso Mtgt.IndexOf(EUrl(i)) < 0 And Cget.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
+                            If InFolder(HPath, CUrl) AndAlso QueuedUrls.IndexOf(EUrl(i)) < 0 And QueuedPaths.IndexOf(CUrl) < 0 And Not File.Exists(CUrl) Then
                                 MUrl.Add(EUrl(i))
                                 MHpath.Add(CUrl)
-                                Mtgt = Mtgt & EUrl(i)
-                                Cget = Cget & CUrl
+                                QueuedUrls = QueuedUrls & EUrl(i)
+                                QueuedPaths = QueuedPaths & CUrl
                             End If
                         Next
                     Else
