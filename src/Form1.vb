@@ -443,20 +443,20 @@ Public Class Form1
     ''' </summary>
     Private Sub GetIDPASS(ByVal dUrl As String)
         Dim dKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Galler\Credential")
-        Dim Foos() As String
+        Dim Prefixes() As String
         Dim i As Integer
 
         If dKey Is Nothing Then
             dID = ""
             dPASS = ""
         Else
-            Foos = dKey.GetSubKeyNames()
-            For i = 0 To Foos.Length - 1
-                If dUrl.StartsWith(Foos(i)) Then
-                    Dim uKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Galler\Credential\" & Foos(i))
+            Prefixes = dKey.GetSubKeyNames()
+            For i = 0 To Prefixes.Length - 1
+                If dUrl.StartsWith(Prefixes(i)) Then
+                    Dim uKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Galler\Credential\" & Prefixes(i))
                     dID = CType(uKey.GetValue("ID", ""), String)
                     dPASS = CType(uKey.GetValue("PASS", ""), String)
-                    dPre = Foos(i)
+                    dPre = Prefixes(i)
                 End If
             Next
         End If
