@@ -809,9 +809,8 @@ Public Class Form1
         Dim fName As String = Path.GetFileName(cUrl)
         Dim fPath As String = cUrl.Substring(0, cUrl.Length - fName.Length)
         Dim Bangou As String
-        Dim Last1 As String
-        Dim Last3 As String = ""
-        Dim Last4 As String
+        Dim AfterDigits As String
+        Dim BeforeDigits As String = ""
         Dim keta As Integer
         Dim i As Integer
         Dim lBang As Decimal
@@ -820,29 +819,29 @@ Public Class Form1
             ' 半角数字の「0」～「9」かチェック 
             If (Asc(fName(i))) > 47 And _
                  (Asc(fName(i))) < 58 Then
-                ' Last1 is the text after the last digit, such as ".jpg". It stays empty when the
-                ' digit is the final character.
-                Last1 = fName.Substring(i + 1, fName.Length - (i + 1))
+                ' AfterDigits is the text after the last digit, such as ".jpg". It stays empty when
+                ' the digit is the final character.
+                AfterDigits = fName.Substring(i + 1, fName.Length - (i + 1))
                 Exit For
             End If
         Next
 
-        If Last1 = "" Then
+        If AfterDigits = "" Then
             PlusURL = fPath & fName
             Exit Function
         End If
 
-        ' Scans left to find where the digit run starts. Last3 stays empty when the name begins
-        ' with the run, as in "0012.jpg".
-        For i = fName.Length - Last1.Length - 1 To 0 Step -1
+        ' Scans left to find where the digit run starts. BeforeDigits stays empty when the name
+        ' begins with the run, as in "0012.jpg".
+        For i = fName.Length - AfterDigits.Length - 1 To 0 Step -1
             ' 半角数字の「0」～「9」以外かチェック
             If (Asc(fName(i))) < 48 Or _
                 (Asc(fName(i))) > 57 Then
-                Last3 = fName.Substring(0, i + 1)
+                BeforeDigits = fName.Substring(0, i + 1)
                 Exit For
             End If
         Next
-        Bangou = fName.Substring(Last3.Length, fName.Length - Last3.Length - Last1.Length)
+        Bangou = fName.Substring(BeforeDigits.Length, fName.Length - BeforeDigits.Length - AfterDigits.Length)
 
         keta = Bangou.Length
         ' Leading zeros are lost in the Decimal parse and put back by the padding loop below.
@@ -852,9 +851,7 @@ Public Class Form1
             Bangou = "0" + Bangou
         Loop
 
-        Last4 = fPath & Last3 & Bangou & Last1
-
-        PlusURL = Last4
+        PlusURL = fPath & BeforeDigits & Bangou & AfterDigits
     End Function
 
 End Class
