@@ -136,7 +136,6 @@ Public Class Form1
         Dim i As Integer
         Dim ZUrl As String
         Dim p As Integer
-        Dim kosu As Long
         Dim kensu As Integer
 
         MUrl = New Collection
@@ -364,8 +363,6 @@ Public Class Form1
             End
         End If
 
-        kosu = 0
-
         ProgressBar1.Value = 0
         Me.Text = "0 / " & MUrl.Count.ToString & " ファイル完了"
         Label1.Text = "合計 " & MUrl.Count.ToString & " ファイル ダウンロード中・・・"
@@ -377,8 +374,8 @@ Public Class Form1
         For xs = 1 To MUrl.Count
             ' Needed for the per-link subfolders. It does nothing if the folder already exists.
             Directory.CreateDirectory(Path.GetDirectoryName(CType(MHpath(xs), String)))
-            kosu += BinaryDownLoad(CType(MUrl(xs), String), CType(MHpath(xs), String))
-            Me.Text = (xs).ToString & " / " & MUrl.Count.ToString & " ファイル完了"
+            BinaryDownLoad(CType(MUrl(xs), String), CType(MHpath(xs), String))
+            Me.Text = xs.ToString & " / " & MUrl.Count.ToString & " ファイル完了"
             ProgressBar1.Value = xs
             Application.DoEvents()
         Next xs
