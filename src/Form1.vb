@@ -483,7 +483,7 @@ Public Class Form1
 
         ' Element 0 is the text before the first link, so it is skipped.
         For i = 1 To aUrl.Length - 1
-            bUrl = aUrl(i).Substring(0, aUrl(i).IndexOf(Chr(34)))
+            bUrl = aUrl(i).Substring(0, aUrl(i).IndexOf(ControlChars.Quote))
 
             If ExtURL(bUrl) Then
                 If bUrl.StartsWith("http://") Then
@@ -522,7 +522,7 @@ Public Class Form1
         aUrl = Split(TextBox1.Text, "<a href=""")
 
         For i = 1 To aUrl.Length - 1
-            bUrl = aUrl(i).Substring(0, aUrl(i).IndexOf(Chr(34)))
+            bUrl = aUrl(i).Substring(0, aUrl(i).IndexOf(ControlChars.Quote))
 
             If bUrl.EndsWith("htm") Or _
                     bUrl.EndsWith("html") Or _
