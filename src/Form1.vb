@@ -665,7 +665,7 @@ Public Class Form1
         Dim Writebyte As Long = 0
         Dim StartTime As Integer
         Dim rRead As Long
-        Dim kZan As String = KiroMega(LengthByte)
+        Dim kLength As String = KiroMega(LengthByte)
 
         'Wリードstreamオブジェクト生成
         Dim st As Stream = Response.GetResponseStream
@@ -693,7 +693,7 @@ Public Class Form1
             ' This is the percentage read, matching the Maximum of 100 set above.
             ProgressBar2.Value = Int(Writebyte / LengthByte * 100)
             Label3.Text = "推定残り時間: " & Nokori(LengthByte, Writebyte, Environment.TickCount - StartTime) _
-                            & "(" & kZan & " 中の " & KiroMega(Writebyte) & " 完了)"
+                            & "(" & kLength & " 中の " & KiroMega(Writebyte) & " 完了)"
             Application.DoEvents()
 
             If bCancel Then
